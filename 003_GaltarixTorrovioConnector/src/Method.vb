@@ -2,8 +2,8 @@ Imports System.Reflection
 Imports Galtarix.Torrovio.ConnectorInterface
 
 ''' <summary>
-''' One operation of the service. Its parameters are the members of the request class that the
-''' operation takes; the members of an array of a class are offered as "Element().Member".
+''' One operation of the service. Its parameters are the members of the request, plain types and
+''' arrays of them as they are, and the members of an array of a class as "Element().Member".
 ''' </summary>
 Public Class Method
     Implements IMethod
@@ -32,24 +32,12 @@ Public Class Method
         End Get
     End Property
 
-    Private ReadOnly Property RequestType() As Type
-        Get
-            Dim params = _methodInfo.GetParameters()
-            If params.Length = 1 AndAlso params(0).ParameterType.IsClass AndAlso Not Parameter.IsBasic(params(0).ParameterType) Then
-                Return params(0).ParameterType
-            End If
-            Return Nothing
-        End Get
-    End Property
-
     ''' <summary>
-    ''' The writable public properties of a generated class, leaving out those the serializer
-    ''' ignores.
+    ''' The writable public properties of a generated class, leaving out the serializer's own.
     ''' </summary>
     Private Shared Function Members(ByVal t As Type) As IEnumerable(Of PropertyInfo)
         Return From p In t.GetProperties()
-               Where p.CanWrite AndAlso p.PropertyType IsNot GetType(Runtime.Serialization.ExtensionDataObject) AndAlso
-                     p.GetCustomAttributes(GetType(Xml.Serialization.XmlIgnoreAttribute), True).Length = 0
+               Where p.CanWrite AndAlso p.PropertyType IsNot GetType(Runtime.Serialization.ExtensionDataObject)
     End Function
 
     Private Shared Function IsClassArray(ByVal t As Type) As Boolean
@@ -58,12 +46,11 @@ Public Class Method
 
     Private Function CreateParameters() As List(Of Parameter)
         Dim list As New List(Of Parameter)
-        If RequestType Is Nothing Then Return list
-        For Each member In Members(RequestType)
-            If Parameter.IsBasic(member.PropertyType) Then
-                list.Add(New Parameter(member.PropertyType, member.PropertyType.IsArray, member.Name))
-            ElseIf IsClassArray(member.PropertyType) Then
-                For Each element In Members(member.PropertyType.GetElementType())
+        For Each member In _methodInfo.GetParameters()
+            If Parameter.IsBasic(member.ParameterType) Then
+                list.Add(New Parameter(member.ParameterType, member.ParameterType.IsArray, member.Name))
+            ElseIf IsClassArray(member.ParameterType) Then
+                For Each element In Members(member.ParameterType.GetElementType())
                     If Parameter.IsBasic(element.PropertyType) AndAlso Not element.PropertyType.IsArray Then
                         list.Add(New Parameter(element.PropertyType, True, member.Name & "()." & element.Name))
                     End If
@@ -74,17 +61,17 @@ Public Class Method
     End Function
 
     ''' <summary>
-    ''' Throws when the operation does not take one request class, or when a member is nested
-    ''' deeper than an array of a class of plain members.
+    ''' Throws for an operation with output parameters, and for a member nested deeper than an
+    ''' array of a class of plain members.
     ''' </summary>
     Public Sub Validate() Implements IMethod.Validate
-        If RequestType Is Nothing Then
-            Throw New NotSupportedException(String.Format(My.Resources.UnsupportedMethodError, Name))
-        End If
-        For Each member In Members(RequestType)
-            If Parameter.IsBasic(member.PropertyType) Then Continue For
-            If Not IsClassArray(member.PropertyType) OrElse
-               Members(member.PropertyType.GetElementType()).Any(Function(e) Not Parameter.IsBasic(e.PropertyType) OrElse e.PropertyType.IsArray) Then
+        For Each member In _methodInfo.GetParameters()
+            If member.ParameterType.IsByRef Then
+                Throw New NotSupportedException(String.Format(My.Resources.UnsupportedMethodError, Name))
+            End If
+            If Parameter.IsBasic(member.ParameterType) Then Continue For
+            If Not IsClassArray(member.ParameterType) OrElse
+               Members(member.ParameterType.GetElementType()).Any(Function(e) Not Parameter.IsBasic(e.PropertyType) OrElse e.PropertyType.IsArray) Then
                 Throw New NotSupportedException(String.Format(My.Resources.UnsupportedNestingError, Name, member.Name))
             End If
         Next
@@ -96,34 +83,38 @@ Public Class Method
     ''' </summary>
     Public Function Execute() As Object Implements IMethod.Execute
         Validate()
-        Dim request = Activator.CreateInstance(RequestType)
         Dim values = _parameters.ToDictionary(Function(p) p.Name)
         _parameters = CreateParameters()
+        Dim request As New List(Of Object)
 
-        For Each member In Members(RequestType)
-            If Parameter.IsBasic(member.PropertyType) Then
+        For Each member In _methodInfo.GetParameters()
+            Dim value As Object = Nothing
+            If Parameter.IsBasic(member.ParameterType) Then
                 Dim param = values(member.Name)
-                If member.PropertyType.IsArray Then
-                    member.SetValue(request, param.GetValueArray(), Nothing)
+                If member.ParameterType.IsArray Then
+                    value = param.GetValueArray()
                 ElseIf param.GetValueArray().Length > 0 Then
-                    member.SetValue(request, param.GetValue(), Nothing)
+                    value = param.GetValue()
                 End If
             Else
-                Dim elementType = member.PropertyType.GetElementType()
+                Dim elementType = member.ParameterType.GetElementType()
                 Dim columns = Members(elementType).ToDictionary(Function(e) e, Function(e) values(member.Name & "()." & e.Name).GetValueArray())
                 Dim rows = Array.CreateInstance(elementType, If(columns.Count = 0, 0, columns.Values.Max(Function(c) c.Length)))
                 For i As Integer = 0 To rows.Length - 1
                     Dim row = Activator.CreateInstance(elementType)
                     For Each column In columns
-                        If i < column.Value.Length Then column.Key.SetValue(row, column.Value.GetValue(i), Nothing)
+                        If i < column.Value.Length AndAlso column.Value.GetValue(i) IsNot Nothing Then column.Key.SetValue(row, column.Value.GetValue(i), Nothing)
                     Next
                     rows.SetValue(row, i)
                 Next
-                member.SetValue(request, rows, Nothing)
+                value = rows
             End If
+            ' A value type left empty takes its default, since the call cannot pass Nothing.
+            If value Is Nothing AndAlso member.ParameterType.IsValueType Then value = Activator.CreateInstance(member.ParameterType)
+            request.Add(value)
         Next
 
-        Dim result = _parser.Execute(_instanceType, _methodInfo, New Object() {request})
+        Dim result = _parser.Execute(_instanceType, _methodInfo, request.ToArray())
         Call New TorrovioResult(result).Check()
         Return result
     End Function

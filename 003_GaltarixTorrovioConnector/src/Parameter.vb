@@ -79,7 +79,7 @@ Public Class Parameter
         ' Length is the number of indexes set, not the highest index plus one: setting 0 and 3
         ' gives two elements.
         Dim returnValue As Array = Array.CreateInstance(Type, _value.Values.Count)
-        _value.Values.CopyTo(returnValue, 0)
+        Array.Copy(_value.Values.ToArray(), returnValue, returnValue.Length)
         Return returnValue
     End Function
 
