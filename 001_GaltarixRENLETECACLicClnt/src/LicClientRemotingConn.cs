@@ -274,6 +274,9 @@ namespace Galtarix.RENLETEC.ACLicClnt {
 
                 oDict["timeout"] = ConnectionTimeoutMilliSeconds;
             }
+            catch (System.NotSupportedException) {
+                // Mono's remoting cannot set sink properties; the channel's own timeout applies there.
+            }
             catch (System.Exception oException) {
                 LicClientException.ThrowLicClientException(this, oException);
             }
