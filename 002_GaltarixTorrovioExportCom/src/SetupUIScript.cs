@@ -67,7 +67,7 @@ namespace Galtarix.Torrovio.Export.Com
                 var setup = new Setup();
                 // The form gets the current adapter, which may still be null if SetupData was not
                 // assigned before RunUI.
-                return setup.ShowForm(_setupDataAdapter, null);
+                return setup.ShowForm(_setupDataAdapter, _actionEventHandler);
             }
             catch (Exception ex)
             {

@@ -63,6 +63,24 @@ Partial Public Class Release
         End If
     End Sub
 
+    ''' <summary>
+    ''' Runs the method saved by the setup with the document's values: each parameter takes the
+    ''' values whose destination is its name, in their order, so the rows of a table element
+    ''' ("Element().Member") go to their row index.
+    ''' </summary>
+    Private Function UploadDocument() As KfxReturnValue
+        Dim method = _connector.GetMethods()(CustomPropsUtil.ReadCustomProperty(_releaseData.CustomProperties, "MethodName"))
+        For Each param In method.Parameters
+            Dim index = 0
+            For Each captureValue In _releaseData.Values.Where(Function(v) v.Destination = param.Name)
+                param.SetValue(GetValue(captureValue), index)
+                index += 1
+            Next
+        Next
+        method.Execute()
+        Return KfxReturnValue.KFX_SUCCESS
+    End Function
+
     Private Function GetValue(captureValue As IValue) As String
         Dim value As String
 

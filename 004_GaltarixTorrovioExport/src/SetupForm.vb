@@ -165,6 +165,12 @@ Public Class SetupForm
     Private Sub SetupForm_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         AddHandler AppDomain.CurrentDomain.UnhandledException, AddressOf FormUnhandledExceptionHandler
         AddHandler System.Windows.Forms.Application.ThreadException, AddressOf FormThreadExceptionHandler
+        ' Mono validates every control when the form closes, also those never entered, so each
+        ' Tag starts with the loaded value.
+        wsdlTextBox.Tag = wsdlTextBox.Text
+        userTextBox.Tag = userTextBox.Text
+        passwordTextBox.Tag = passwordTextBox.Text
+        methodCombobox.Tag = methodCombobox.SelectedItem
     End Sub
 
     Private Sub SetDirty()

@@ -10,6 +10,13 @@ Imports Galtarix.ReleaseLib
 Public Class Setup
 
     Private Const CP_USER_UPGRADED As String = "USER_UPGRADED"
+
+    'The setup dialog's tab pages, in the order of their indexes
+    Public Enum ColumnTabs
+        GENERAL_TAB = 0
+        DOCUMENT_TAB = 1
+    End Enum
+
     Private _setupData As IReleaseSetupDataNet
     Private _connector As ConnectorInterface.IConnector
     Private _documentSetup As DocumentSetup
