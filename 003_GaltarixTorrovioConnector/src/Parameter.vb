@@ -79,7 +79,8 @@ Public Class Parameter
         ' Length is the number of indexes set, not the highest index plus one: setting 0 and 3
         ' gives two elements.
         Dim returnValue As Array = Array.CreateInstance(Type, _value.Values.Count)
-        Array.Copy(_value.Values.ToArray(), returnValue, returnValue.Length)
+        ' An empty value of a value type (Nothing) takes the type's default.
+        Array.Copy(_value.Values.Select(Function(v) If(v, If(Type.IsValueType, Activator.CreateInstance(Type), Nothing))).ToArray(), returnValue, returnValue.Length)
         Return returnValue
     End Function
 

@@ -11,7 +11,7 @@ Public Class CaptureConfig
     Private ReadOnly _settings As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
 
     Public Sub New()
-        Dim folder = Path.GetDirectoryName(GetType(CaptureConfig).Assembly.Location)
+        Dim folder = Path.GetDirectoryName(New Uri(GetType(CaptureConfig).Assembly.CodeBase).LocalPath)
         For Each line In File.ReadAllLines(Path.Combine(folder, "CaptureConfig.txt"))
             Dim pos = line.IndexOf("="c)
             If pos > 0 AndAlso Not line.StartsWith("#") Then _settings(line.Substring(0, pos)) = line.Substring(pos + 1)

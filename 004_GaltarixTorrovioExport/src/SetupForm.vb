@@ -65,7 +65,11 @@ Public Class SetupForm
     End Sub
 
     Private Sub SetupForm_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
-        If _OKbuttonClicked Then
+        If Not _OKbuttonClicked AndAlso DialogResult = System.Windows.Forms.DialogResult.OK Then
+            ' On Mono the OK button's DialogResult closes the form before its Click handler runs;
+            ' the handler closes it again and saves.
+            e.Cancel = True
+        ElseIf _OKbuttonClicked Then
             If Not _setup.SaveSetupData Then
                 ' Clear the flag so that closing later with the title-bar button or Cancel goes
                 ' through the unsaved-changes prompt instead of retrying the save.
@@ -165,13 +169,13 @@ Public Class SetupForm
     Private Sub SetupForm_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         AddHandler AppDomain.CurrentDomain.UnhandledException, AddressOf FormUnhandledExceptionHandler
         AddHandler System.Windows.Forms.Application.ThreadException, AddressOf FormThreadExceptionHandler
-        ' Mono validates every control when the form closes, also those never entered, so each
-        ' Tag starts with the loaded value.
-        wsdlTextBox.Tag = wsdlTextBox.Text
-        userTextBox.Tag = userTextBox.Text
-        passwordTextBox.Tag = passwordTextBox.Text
-        methodCombobox.Tag = methodCombobox.SelectedItem
     End Sub
+
+    ' Mono validates every control when the form closes, also those never entered; as on .NET,
+    ' only the active control is validated, since the handlers compare with the Tag set on Enter.
+    Public Overrides Function ValidateChildren() As Boolean
+        Return Validate()
+    End Function
 
     Private Sub SetDirty()
         _setup.IsDirty = True
