@@ -80,7 +80,8 @@ Public Class Parameter
         ' gives two elements.
         Dim returnValue As Array = Array.CreateInstance(Type, _value.Values.Count)
         ' An empty value of a value type (Nothing) takes the type's default.
-        Array.Copy(_value.Values.Select(Function(v) If(v, If(Type.IsValueType, Activator.CreateInstance(Type), Nothing))).ToArray(), returnValue, returnValue.Length)
+        Dim empty As Object = If(Type.IsValueType, Activator.CreateInstance(Type), Nothing)
+        Array.Copy(_value.Values.Select(Function(v) If(v, empty)).ToArray(), returnValue, returnValue.Length)
         Return returnValue
     End Function
 

@@ -36,7 +36,8 @@ Public Class ExportTests
 
     Private Function Release(setupData As ReleaseSetupData, documentId As String, ParamArray values As String()()) As ReleaseData
         Dim releaseData = Program.CreateReleaseData(setupData, documentId, values.ToList())
-        Dim result = New Release(New ReleaseDataAdapter(releaseData)).ReleaseDoc(New ReleaseDataAdapter(releaseData))
+        Dim adapter = New ReleaseDataAdapter(releaseData)
+        Dim result = New Release(adapter).ReleaseDoc(adapter)
         Assert.Empty(releaseData.Messages)
         Assert.Equal(KfxReturnValue.KFX_SUCCESS, result)
         Return releaseData
