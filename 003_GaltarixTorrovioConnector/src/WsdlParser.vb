@@ -251,7 +251,8 @@ Public Class WsdlParser
                     sw.Write(value.ToString())
                 End Using
 
-            Else
+            ElseIf value IsNot Nothing Then
+                ' Nothing, such as an element left empty, leaves the file empty.
                 Using writer As New XmlTextWriter(fs, New UTF8Encoding) With {
                     .Formatting = Formatting.Indented
                 }

@@ -54,11 +54,18 @@ Public Class ConnectorTests
     End Sub
 
     <Fact>
-    Public Sub Execute_EmptyRequiredField_ThrowsServiceMessage()
-        Dim method = Connect().GetMethods()("StoreDocument")
-        method.Parameters.Single(Function(p) p.Name = "DocumentId").SetValue("DOC-8", 0)
+    Public Sub Execute_EmptyFirstFieldWithDebug_ThrowsServiceMessageAndWritesDebugPair()
+        Dim connector = Connect()
+        Dim debugFolder = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
+        connector.Config.Debug = True
+        connector.Config.DebugFolder = debugFolder
+        connector.Connect("torrovio", "secret", ServiceFixture.Wsdl)
+        Dim method = connector.GetMethods()("StoreDocument")
+        method.Parameters.Single(Function(p) p.Name = "Title").SetValue("Invoice", 0)
         Dim ex = Assert.Throws(Of Exceptions.ProcessInfoException)(Function() method.Execute())
-        Assert.Equal("Title is required", ex.Message)
+        Assert.Equal("DocumentId is required", ex.Message)
+        Assert.True(File.Exists(Path.Combine(debugFolder, "00000001in.xml")))
+        Assert.True(File.Exists(Path.Combine(debugFolder, "00000001out.xml")))
     End Sub
 
     <Fact>
