@@ -6,6 +6,8 @@
 // FILE holds "Key=Value" lines: Name, New, ConnectString, UserName, Password;
 // IndexField=Name|DataType|Table; Link=Source|SourceType|Destination; CustomProperty=Name|Value;
 // Document=ID starts a document, whose Value=Index field|Value lines follow (one a table row).
+// ActionEvent=KfxActionValue|Data1|Data2 is the host's notice (an index field deleted): "setup"
+// hands it to the script's ActionEvent before RunUI; it is not written back.
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -34,6 +36,12 @@ public static class Program
             dynamic script = CreateScript("Galtarix.Torrovio.Export.Setup.1");
             script.SetupData = setupData;
             script.OpenScript();
+            foreach (string[] parts in lines.TakeWhile(l => !l.StartsWith("Document=")).Where(l => l.StartsWith("ActionEvent=")).Select(l => Split(l, 3)))
+            {
+                var eAction = (KfxActionValue)Enum.Parse(typeof(KfxActionValue), parts[0]);
+                string strData1 = parts[1], strData2 = parts[2];
+                Console.WriteLine("ActionEvent: " + script.ActionEvent(ref eAction, ref strData1, ref strData2));
+            }
             Console.WriteLine("RunUI: " + script.RunUI());
             script.CloseScript();
             return 0;
