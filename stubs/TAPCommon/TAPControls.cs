@@ -106,7 +106,9 @@ namespace Galtarix.TAPCommon.TAPControls
                 MaxLength = MaxEditTextLength > 0 ? MaxEditTextLength : 32767,
                 Location = new Point(nHalf, nTop),
                 Size = new Size(nHalf - 20, RowHeight - 6),
-                ContextMenuStrip = m_oMenu
+                ContextMenuStrip = m_oMenu,
+                // Mono gives each TextBox its own edit menu, which would be shown before the strip.
+                ContextMenu = null
             };
             var oRow = new TAPLinksRow(oDestination, oSource);
             oSource.TextChanged += (s, e) => { if (RowTextChanged != null) RowTextChanged(oRow); };
