@@ -16,6 +16,15 @@ Public Class ConnectorTests
         Return connector
     End Function
 
+    ''' <summary>Connects again with each call written to debugFolder.</summary>
+    Private Function ConnectWithDebug(debugFolder As String) As IConnector
+        Dim connector = Connect()
+        connector.Config.Debug = True
+        connector.Config.DebugFolder = debugFolder
+        connector.Connect("torrovio", "secret", ServiceFixture.Wsdl)
+        Return connector
+    End Function
+
     <Fact>
     Public Sub Connect_ListsOperationsWithParameters()
         Dim methods = Connect().GetMethods()
@@ -27,12 +36,8 @@ Public Class ConnectorTests
 
     <Fact>
     Public Sub Execute_StoresValuesAndWritesDebugPair()
-        Dim connector = Connect()
         Dim debugFolder = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
-        connector.Config.Debug = True
-        connector.Config.DebugFolder = debugFolder
-        connector.Connect("torrovio", "secret", ServiceFixture.Wsdl)
-        Dim method = connector.GetMethods()("StoreDocument")
+        Dim method = ConnectWithDebug(debugFolder).GetMethods()("StoreDocument")
         Dim params = method.Parameters.ToDictionary(Function(p) p.Name)
         params("DocumentId").SetValue("DOC-7", 0)
         params("Title").SetValue("Invoice", 0)
@@ -55,12 +60,8 @@ Public Class ConnectorTests
 
     <Fact>
     Public Sub Execute_EmptyFirstFieldWithDebug_ThrowsServiceMessageAndWritesDebugPair()
-        Dim connector = Connect()
         Dim debugFolder = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
-        connector.Config.Debug = True
-        connector.Config.DebugFolder = debugFolder
-        connector.Connect("torrovio", "secret", ServiceFixture.Wsdl)
-        Dim method = connector.GetMethods()("StoreDocument")
+        Dim method = ConnectWithDebug(debugFolder).GetMethods()("StoreDocument")
         method.Parameters.Single(Function(p) p.Name = "Title").SetValue("Invoice", 0)
         Dim ex = Assert.Throws(Of Exceptions.ProcessInfoException)(Function() method.Execute())
         Assert.Equal("DocumentId is required", ex.Message)
