@@ -39,6 +39,7 @@ namespace Galtarix.RENLETEC.ACLicClnt
                 oWaitHandle.Set();  // signal that the work is done
             });
             oWaitHandle.WaitOne();  // wait for the work to be done
+            oWaitHandle.Close();
 
             m_strHostName = string.Format("{0}:{1}:{2}", strHostComputerName, nSessionID, 0); // this instance of LicenseManager was created remotely
             

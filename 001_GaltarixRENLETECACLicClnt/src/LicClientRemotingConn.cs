@@ -53,6 +53,7 @@ namespace Galtarix.RENLETEC.ACLicClnt {
                 waitHandle.Set();
             });
             waitHandle.WaitOne();
+            waitHandle.Close();
 
             m_strHostName = string.Format("{0}:{1}:{2}", hostName, sessionID, 0);
             if (IsWindowsVistaOrAbove()) {

@@ -115,7 +115,7 @@ namespace Galtarix.RENLETEC.ACLicClnt{
 
                 lock(m_oArrayList.SyncRoot) {
                     m_oArrayList.Clear();
-                    m_oArrayList = oArrayList;
+                    m_oArrayList.AddRange(oArrayList);
                     m_nDelaySecondsOnCurrentServer = nDelaySecondsOnCurrentServer;
                     m_nTotalTimeoutSeconds = nTotalTimeoutSeconds;
                     m_bUseDefaultWebProxy = nUseDefaultWebProxy;
