@@ -81,7 +81,7 @@ Public Class Parameter
         Dim returnValue As Array = Array.CreateInstance(Type, _value.Values.Count)
         ' An empty value of a value type (Nothing) takes the type's default.
         Dim empty As Object = If(Type.IsValueType, Activator.CreateInstance(Type), Nothing)
-        Array.Copy(_value.Values.Select(Function(v) If(v, empty)).ToArray(), returnValue, returnValue.Length)
+        Array.Copy(_value.OrderBy(Function(v) v.Key).Select(Function(v) If(v.Value, empty)).ToArray(), returnValue, returnValue.Length)
         Return returnValue
     End Function
 

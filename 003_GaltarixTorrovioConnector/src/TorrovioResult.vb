@@ -64,7 +64,7 @@ Class TorrovioResult
         If result Is Nothing Then Return Nothing
 
         '/ Recursively search for the Torrovio ProcessInfo Object
-        For Each field As FieldInfo In result.GetType().GetFields()
+        For Each field As FieldInfo In result.GetType().GetFields(BindingFlags.Instance Or BindingFlags.Public)
             ' Public fields are searched first, depth-first, so a ProcessInfo nested inside a
             ' field wins over one exposed as a property of this object.
             Dim processInfo = FindProcessInfoObject(field.GetValue(result))
@@ -76,7 +76,7 @@ Class TorrovioResult
             ' is Nothing.
             If 0 = String.Compare("ProcessInfo", prop.Name, True) Then
                 Return prop.GetValue(result, Nothing)
-            ElseIf prop.GetType().AssemblyQualifiedName = result.GetType().AssemblyQualifiedName Then
+            ElseIf prop.PropertyType.IsClass AndAlso prop.PropertyType.Assembly.FullName = result.GetType().Assembly.FullName Then
                 Dim processInfo = FindProcessInfoObject(prop.GetValue(result, Nothing))
                 If processInfo IsNot Nothing Then Return processInfo
             End If

@@ -15,7 +15,7 @@ Imports Galtarix.Torrovio.ConnectorInterface
 Public Class WsdlParser
     Private _methods As New Dictionary(Of String, IMethod)
     Private _networkCredentials As NetworkCredential
-    Private _endpoint As ServiceEndpoint
+    Private _endpoint As New Dictionary(Of Type, ServiceEndpoint)
     Private _config As IConfig
 
     Dim _callNumber As Integer
@@ -129,7 +129,7 @@ Public Class WsdlParser
             Dim retryCounter As Retry = New Retry(_config.MaxRetries)
             Do While True
                 Try
-                    result = Me.Invoke(instanceType, _endpoint, methodInfo, params)
+                    result = Me.Invoke(instanceType, _endpoint(instanceType), methodInfo, params)
                     Return result
                 Catch ex As Exception
                     ' Only the first failure is kept for the log, and a later successful
@@ -137,7 +137,7 @@ Public Class WsdlParser
                     If result Is Nothing Then
                         result = ex
                     End If
-                    If retryCounter.ShouldThrow(ex) Then
+                    If retryCounter.ShouldThrow(If(TypeOf ex Is TargetInvocationException, ex.InnerException, ex)) Then
                         ' Reflection wraps exceptions from the service call, so the inner one
                         ' is rethrown to give the caller the service's own exception.
                         If TypeOf ex Is TargetInvocationException Then
@@ -190,7 +190,7 @@ Public Class WsdlParser
                 ' Passing no method means open and close only, which tests reachability and
                 ' credentials.
                 Invoke(instanceType, serviceEndpoints(i), Nothing, Nothing)
-                _endpoint = serviceEndpoints(i)
+                _endpoint(instanceType) = serviceEndpoints(i)
                 Exit For
             Catch ex As Exception
                 ' Failures are ignored until the last candidate, which is always the fallback
@@ -210,7 +210,9 @@ Public Class WsdlParser
         Try
             instance.Open()
             If methodInfo IsNot Nothing Then
-                Return methodInfo.Invoke(instance, params)
+                Dim result = methodInfo.Invoke(instance, params)
+                instance.Close()
+                Return result
             Else
                 '/ Open-Close is intended to check the credentials if no method has been specified.
                 instance.Close()
@@ -221,6 +223,9 @@ Public Class WsdlParser
             instance.Abort()
             Throw
         Catch ex As CommunicationException
+            instance.Abort()
+            Throw
+        Catch ex As TargetInvocationException
             instance.Abort()
             Throw
         End Try

@@ -70,6 +70,28 @@ Public Class ConnectorTests
     End Sub
 
     <Fact>
+    Public Sub Execute_ServiceTimesOut_RetriesEachNetworkFailure()
+        ' The stand-in's WSDL, pointed at a listener that takes each call and never answers.
+        Dim wsdl = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".wsdl")
+        File.WriteAllText(wsdl, File.ReadAllText(Path.Combine(Path.GetDirectoryName(_service.StoreFile), "TorrovioService.wsdl")).Replace("ADDRESS", "http://127.0.0.1:8738/svc"))
+        Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 8738)
+        Dim calls = 0
+        listener.Start()
+        Threading.Tasks.Task.Run(Sub()
+                                     Do
+                                         listener.AcceptTcpClient()
+                                         calls += 1
+                                     Loop
+                                 End Sub)
+        Dim connector As IConnector = New Global.Galtarix.Torrovio.Connector.Connector
+        connector.Config.RequestTimeoutSeconds = 1
+        connector.Connect("", "", New Uri(wsdl).AbsoluteUri)
+        Assert.Throws(Of TimeoutException)(Function() connector.GetMethods()("LookupDocument").Execute())
+        listener.Stop()
+        Assert.Equal(3, calls)
+    End Sub
+
+    <Fact>
     Public Sub Connect_WrongPassword_Fails()
         Dim connector As IConnector = New Global.Galtarix.Torrovio.Connector.Connector
         Assert.ThrowsAny(Of Exception)(Sub() connector.Connect("torrovio", "wrong", ServiceFixture.Wsdl))
