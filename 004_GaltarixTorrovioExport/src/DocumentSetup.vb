@@ -122,7 +122,7 @@ Public Class DocumentSetup
 
         ' VB strings have no escape sequences, so "\t\t" and "\r\r" are literal backslash-letter
         ' prefixes, not tab or carriage-return characters.
-        For Each link As ILink In _setupData.Links.Where(Function(l) Not (l.Destination.StartsWith("\t\t")))
+        For Each link As ILink In _setupData.Links.Where(Function(l) Not (l.Destination.StartsWith("\t\t"))).ToList()
             Dim row As TAPLinksRow = _docTAPLinks.GetRowByID(link.Destination)
 
             If row IsNot Nothing Then
@@ -153,8 +153,9 @@ Public Class DocumentSetup
             Dim sourceType As KfxLinkSourceType = KfxLinkSourceType.KfxLinkSourceText
 
             ' Text without braces is constant text, so it is encrypted and prefixed. Text with
-            ' braces, such as "{Repository Document ID}" or "A{@B}", is stored unencrypted.
-            If Not sourceStr.Contains("{") And Not sourceStr.Contains("}") Then
+            ' braces, such as "{Repository Document ID}" or "A{@B}", is stored unencrypted, and
+            ' so is an empty row, which loading then drops if its element is gone.
+            If sourceStr <> String.Empty And Not sourceStr.Contains("{") And Not sourceStr.Contains("}") Then
                 sourceStr = "\r\r" & _crypto.Encrypt(sourceStr)
             End If
 

@@ -59,7 +59,13 @@ Partial Public Class Release
             _connector.Config.DebugFolder = Path.Combine(_config.DebugFolder, DateTime.Now.ToString("yyyMMdd-HHmmss.fff"))
             _connector.Config.MaxRetries = _config.MaxRetries
             _connector.Config.RequestTimeoutSeconds = _config.RequestTimeoutSeconds
-            _connector.Connect(_releaseData.UserName, _releaseData.Password, _releaseData.ConnectString)
+            Try
+                _connector.Connect(_releaseData.UserName, _releaseData.Password, _releaseData.ConnectString)
+            Catch
+                ' Dropped so that the next document connects again.
+                _connector = Nothing
+                Throw
+            End Try
         End If
     End Sub
 
@@ -123,6 +129,7 @@ Partial Public Class Release
                         Dim toUniversal = managedVal.GetType.GetMethod("ToUniversalTime")
                         If toUniversal IsNot Nothing Then
                             managedVal = toUniversal.Invoke(managedVal, Nothing)
+                            value = managedVal.ToString()
                         End If
                     End If
 

@@ -8,6 +8,7 @@ Public Class SetupForm
 #Region "Fields"
     Private _setup As Setup
     Private _OKbuttonClicked As Boolean
+    Private _methodOnEnter As Object
 #End Region
 
 #Region "Constructor and Destructor"
@@ -212,6 +213,7 @@ Public Class SetupForm
 
     Private Sub methodCombobox_Enter(ByVal sender As Object, ByVal e As System.EventArgs) Handles methodCombobox.Enter
         methodCombobox.Tag = methodCombobox.SelectedItem
+        _methodOnEnter = methodCombobox.SelectedItem
     End Sub
 
     Private Sub methodCombobox_Validating(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles methodCombobox.Validating
@@ -220,7 +222,11 @@ Public Class SetupForm
     End Sub
 
     Private Sub methodCombobox_Validated(ByVal sender As Object, ByVal e As System.EventArgs) Handles methodCombobox.Validated
-        SetDirty()
+        ' Only a method other than the one selected on Enter marks the setup dirty; Validating
+        ' may already have moved Tag to the new method.
+        If Not Object.Equals(_methodOnEnter, methodCombobox.SelectedItem) Then
+            SetDirty()
+        End If
     End Sub
 
     Private Sub userTextBox_Enter(ByVal sender As Object, ByVal e As System.EventArgs) Handles userTextBox.Enter

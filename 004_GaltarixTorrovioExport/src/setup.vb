@@ -272,6 +272,7 @@ Public Class Setup
         End If
         If Not Me.VerifyGeneralTabOnLoad() Then
             Me._setupForm.SetupTabControl.SelectedTab = Me._setupForm.SetupTabControl.TabPages(0)
+            Return False
         End If
         Return True
     End Function

@@ -73,6 +73,7 @@ Public Class ExportTests
         Assert.StartsWith("\r\r", title.Source)
         Assert.DoesNotContain("Constant title", title.Source)
         Assert.Equal(KfxLinkSourceType.KfxLinkSourceFields, setupData.Links.Single(Function(l) l.Destination = "Pages").SourceType)
+        Assert.Equal("", setupData.Links.Single(Function(l) l.Destination = "Received").Source)
 
         Release(setupData, "DOC-9", {"Pages", "4"})
         Dim stored = File.ReadAllLines(_service.StoreFile).Last()
@@ -95,14 +96,21 @@ Public Class ExportTests
                 d.okButton.PerformClick()
             End Sub,
             Sub(d)
-                DialogDriver.Row(d, "DocumentId").Text = ""
                 DialogDriver.Row(d, "Items().Quantity").Text = "{@Item Quantity}"
+                d.passwordTextBox.Text = "wrong"
+                d.okButton.PerformClick()
+            End Sub,
+            Sub(d)
+                d.passwordTextBox.Text = "secret"
+                DialogDriver.Row(d, "DocumentId").Text = ""
                 d.okButton.PerformClick()
             End Sub)
         Dim setupData = NewSetupData()
+        Dim refused = Assert.ThrowsAny(Of Exception)(Sub() Call New Global.Galtarix.Torrovio.Connector.Connector().Connect("torrovio", "wrong", ServiceFixture.Wsdl))
 
         Assert.Equal(KfxReturnValue.KFX_SUCCESS, driver.Run(setupData))
-        Assert.Equal({Res.MissingMethodError, String.Format(Res.InvalidTableMappingError, "Items"), Res.RepositoryIdMissing}, driver.Messages)
+        Assert.Equal({Res.MissingMethodError, String.Format(Res.InvalidTableMappingError, "Items"), refused.Message, Res.RepositoryIdMissing}, driver.Messages)
+        Assert.Equal("secret", setupData.Password)
         Assert.Equal("Item Quantity", setupData.Links.Single(Function(l) l.Destination = "Items().Quantity").Source)
     End Sub
 
@@ -124,12 +132,36 @@ Public Class ExportTests
     End Sub
 
     <Fact>
+    Public Sub Setup_MethodListLeftUnchanged_StaysClean()
+        Dim applyEnabled = True
+        Dim driver As New DialogDriver(
+            Sub(d) d.SetupTabControl.SelectedIndex = 1,
+            Sub(d)
+                d.applyButton.PerformClick()
+                d.methodCombobox.Focus()
+            End Sub,
+            Sub(d) DialogDriver.Row(d, "Title").Focus(),
+            Sub(d)
+                applyEnabled = d.applyButton.Enabled
+                d._cancelButton.PerformClick()
+            End Sub)
+
+        Assert.Equal(KfxReturnValue.KFX_SUCCESS, driver.Run(Program.ReadSetup(_sample)))
+        Assert.False(applyEnabled)
+        Assert.Empty(driver.Messages)
+    End Sub
+
+    <Fact>
     Public Sub Release_StoresConvertedValues_AndSendsServiceError()
         Dim setupData = Program.ReadSetup(_sample)
         Dim documents = Program.ReadDocuments(_sample.SkipWhile(Function(l) Not l.StartsWith("Document="))).ToList()
-        Dim release = New ReleaseDataAdapter(Program.CreateReleaseData(setupData, documents(0).Key, documents(0).Value))
+        Dim refused = Program.CreateReleaseData(setupData, documents(0).Key, documents(0).Value)
+        refused.Password = "wrong"
+        Dim release = New ReleaseDataAdapter(refused)
         Dim script As New Release(release)
 
+        Assert.Equal(KfxReturnValue.KfxRET_ERROR, script.ReleaseDoc(release))
+        release.IReleaseData = Program.CreateReleaseData(setupData, documents(0).Key, documents(0).Value)
         Assert.Equal(KfxReturnValue.KFX_SUCCESS, script.ReleaseDoc(release))
         Dim stored = File.ReadAllLines(_service.StoreFile).Last()
         Assert.Contains("DocumentId=DOC-1001", stored)
