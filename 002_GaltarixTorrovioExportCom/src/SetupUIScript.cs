@@ -53,9 +53,9 @@ namespace Galtarix.Torrovio.Export.Com
             }
             catch (Exception ex)
             {
-                // The formatted message is built but not logged or returned, so the exception
-                // details are lost.
+                // The details go to the log; the host only sees the failure code.
                 var exceptionMessage = Strings.Format("Exception not handled by ActionEvent {0}", ex.ToString());
+                Logger.Log(exceptionMessage, false, Logger.TraceLevel.ERROR);
                 return KfxReturnValue.KFX_E_FAILURE;
             }
         }
@@ -72,6 +72,7 @@ namespace Galtarix.Torrovio.Export.Com
             catch (Exception ex)
             {
                 var exceptionMessage = Strings.Format("Exception not handled by ShowForm {0}", ex.ToString());
+                Logger.Log(exceptionMessage, false, Logger.TraceLevel.ERROR);
                 return KfxReturnValue.KFX_E_FAILURE;
             }
         }
