@@ -1,4 +1,4 @@
-// Stand-in for the web service that the connector (003) calls; the real service is not here.
+// Stand-in for the web service that the connector (GaltarixTorrovioConnector) calls; the real service is not here.
 // A small SOAP 1.1 server on 127.0.0.1 (port, user, password and store file from App.config):
 // it serves its own WSDL at /svc?wsdl, checks Basic authentication, stores each document it is
 // sent as one line in the store file and answers with its ID, and answers with
