@@ -113,12 +113,11 @@ Public Class SetupForm
 
     Private Sub ShowHelp()
         Dim helpTopic As String
-        ' Index 1 is the document tab and 0 is the general tab. Any other index opens the welcome
-        ' topic.
-        If (Me.SetupTabControl.SelectedIndex = 1) Then
+        ' Any tab other than the document and general tabs opens the welcome topic.
+        If (Me.SetupTabControl.SelectedIndex = Constants.TabPageIndex.DocumentTab) Then
             helpTopic = "c_documentsettingstab.html"
         Else
-            If (Me.SetupTabControl.SelectedIndex = 0) Then
+            If (Me.SetupTabControl.SelectedIndex = Constants.TabPageIndex.GeneralTab) Then
                 helpTopic = "c_generalsettingstab.html"
             Else
                 helpTopic = "c_welcome.html"
@@ -153,7 +152,7 @@ Public Class SetupForm
     Private Sub SetupForm_Shown(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Shown
         ' Moves focus only when the check on load found a missing required attribute on the
         ' document tab.
-        If _setup.MissingRequiredAttributeID <> String.Empty AndAlso _setup.TabIndexBeingVerifiedOnLoad = Setup.ColumnTabs.DOCUMENT_TAB Then
+        If _setup.MissingRequiredAttributeID <> String.Empty AndAlso _setup.TabIndexBeingVerifiedOnLoad = Constants.TabPageIndex.DocumentTab Then
             _setup.SetControlFocus(documentTab, documentTAPLinks, _setup.MissingRequiredAttributeID)
         End If
     End Sub
@@ -253,9 +252,9 @@ Public Class SetupForm
     End Sub
 
     Private Sub SetupTabControl_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles SetupTabControl.SelectedIndexChanged
-        ' The tab index is cast straight to ColumnTabs, so the order of the tab pages must match
+        ' TabChanged compares the index with TabPageIndex, so the order of the tab pages must match
         ' the enum values.
-        _setup.TabChanged(CType(SetupTabControl.SelectedIndex, Setup.ColumnTabs))
+        _setup.TabChanged(SetupTabControl.SelectedIndex)
     End Sub
 
 #End Region

@@ -11,12 +11,6 @@ Public Class Setup
 
     Private Const CP_USER_UPGRADED As String = "USER_UPGRADED"
 
-    'The setup dialog's tab pages, in the order of their indexes
-    Public Enum ColumnTabs
-        GENERAL_TAB = 0
-        DOCUMENT_TAB = 1
-    End Enum
-
     Private _setupData As IReleaseSetupDataNet
     Private _connector As ConnectorInterface.IConnector
     Private _documentSetup As DocumentSetup
@@ -265,13 +259,12 @@ Public Class Setup
     'Method VerifySetupData()
     'Verifies setup data on all setup tabs, providing user feedback for any errors found.
     Friend Function VerifySetupData() As Boolean
-        Dim verifyStep As Constants.TabPageIndex = Constants.TabPageIndex.DocumentTab
         If Not Me.VerifyDocumentTab(False) Then
             Me.SetControlFocus(Me._setupForm.documentTab, Me._setupForm.documentTAPLinks, Me._missingReqAttrID)
             Return False
         End If
         If Not Me.VerifyGeneralTabOnLoad() Then
-            Me._setupForm.SetupTabControl.SelectedTab = Me._setupForm.SetupTabControl.TabPages(0)
+            Me._setupForm.SetupTabControl.SelectedTab = Me._setupForm.SetupTabControl.TabPages(Constants.TabPageIndex.GeneralTab)
             Return False
         End If
         Return True
@@ -376,9 +369,9 @@ Public Class Setup
     'Performs the processing associated with a dialog tab change
     '    selectedIndex = index of the selected tab
     Public Sub TabChanged(ByVal selectedIndex As Integer)
-        ' Leaving tab 0 verifies the general tab before reloading the document tab. Exceptions
+        ' Leaving the general tab verifies it before reloading the document tab. Exceptions
         ' from VerifyGeneralTab are not caught here and reach the caller.
-        If selectedIndex <> 0 Then
+        If selectedIndex <> Constants.TabPageIndex.GeneralTab Then
             Me._generalSetup.VerifyGeneralTab()
             Me._documentSetup.LoadDocumentTab()
         End If
