@@ -185,7 +185,7 @@ Public Class DocumentSetup
         If methodName <> "" Then
 
             If _methodsComboBox.SelectedItem Is Nothing Then
-                _methodsComboBox.SelectedItem = _connector.GetMethods.Values.Select(Function(m) m).Where(Function(v) v.Name = methodName).FirstOrDefault()
+                _methodsComboBox.SelectedItem = _connector.GetMethods.Values.Where(Function(v) v.Name = methodName).FirstOrDefault()
             End If
 
             Return _methodsComboBox.SelectedItem IsNot Nothing
@@ -270,7 +270,7 @@ Public Class DocumentSetup
         Next
 
         If _methodsComboBox.Items.Count > 0 AndAlso previousSelectedMethod IsNot Nothing Then
-            _methodsComboBox.SelectedItem = _connector.GetMethods.Values.Select(Function(m) m).Where(Function(x) x.Equals(previousSelectedMethod)).FirstOrDefault
+            _methodsComboBox.SelectedItem = _connector.GetMethods.Values.Where(Function(x) x.Equals(previousSelectedMethod)).FirstOrDefault
         End If
 
     End Sub

@@ -33,8 +33,7 @@ Public Class SetupForm
 #Region "Methods"
 #Region "UnhandledException DLG"
     Private Sub FormUnhandledExceptionHandler(ByVal sender As Object, ByVal e As UnhandledExceptionEventArgs)
-        Dim e1 As Exception = CType(e.ExceptionObject, Exception)
-        ProcessUnhandledException(e1)
+        ProcessUnhandledException(CType(e.ExceptionObject, Exception))
     End Sub
 
     Private Sub FormThreadExceptionHandler(ByVal sender As Object, ByVal e As System.Threading.ThreadExceptionEventArgs)
@@ -157,7 +156,7 @@ Public Class SetupForm
         End If
     End Sub
 
-    Private Sub documentContentTypeCombobox_SelectionChangeCommitted(ByVal sender As Object, ByVal e As System.EventArgs) Handles methodCombobox.SelectionChangeCommitted
+    Private Sub methodCombobox_SelectionChangeCommitted(ByVal sender As Object, ByVal e As System.EventArgs) Handles methodCombobox.SelectionChangeCommitted
         _setup.HandleDocMethodUserChange()
         SetDirty()
     End Sub
