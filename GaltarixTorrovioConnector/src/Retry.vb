@@ -1,7 +1,4 @@
 Imports System.ServiceModel
-Imports System.TimeoutException
-Imports System.ServiceModel.CommunicationException
-Imports System.Net.WebException
 
 Class Retry
     Private _maxRetries As Integer
@@ -27,13 +24,7 @@ Class Retry
     End Function
 
     Private Function IsNetworkException(ex As Exception) As Boolean
-        Dim exceptionResult As Boolean = False
-
-        If TypeOf ex Is TimeoutException Or TypeOf ex Is CommunicationException Or TypeOf ex Is System.Net.WebException Then
-            exceptionResult = True
-        End If
-
-        Return exceptionResult
+        Return TypeOf ex Is TimeoutException Or TypeOf ex Is CommunicationException Or TypeOf ex Is System.Net.WebException
     End Function
 
 End Class

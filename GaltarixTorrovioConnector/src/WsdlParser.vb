@@ -35,11 +35,11 @@ Public Class WsdlParser
 
         For Each contractDescription As ContractDescription In generator.WsdlImporter.ImportAllContracts()
             Dim interfacePortType As Type = FindInterface(generatedAssembly.GetExportedTypes(), contractDescription.Name) '/ Get the interface
-            Dim t As Type = FindClass(generatedAssembly.GetExportedTypes(), interfacePortType) '/ Get the class
-            FindValidEndpoint(wsdlPath, generator.WsdlImporter, t)
+            Dim clientType As Type = FindClass(generatedAssembly.GetExportedTypes(), interfacePortType) '/ Get the class
+            FindValidEndpoint(wsdlPath, generator.WsdlImporter, clientType)
             For Each interfaceMethod As MethodInfo In interfacePortType.GetMethods()
                 If interfaceMethod.DeclaringType.Name = interfacePortType.Name Then
-                    Dim newMethod = New Method(interfaceMethod, Me, t)
+                    Dim newMethod = New Method(interfaceMethod, Me, clientType)
                     ' Operation names must be unique across all contracts; Dictionary.Add
                     ' throws ArgumentException on a duplicate.
                     _methods.Add(newMethod.Name, newMethod)
@@ -57,8 +57,8 @@ Public Class WsdlParser
         Dim types As IEnumerable(Of Type) = From t In exportedTypes Where t.IsClass AndAlso t.BaseType.FullName.StartsWith("System.ServiceModel.ClientBase") AndAlso t.BaseType.FullName.Contains(interfacePortType.Name) Select t
         If types IsNot Nothing Then
             For Each classType In types
-                Dim returnType = (From t In classType.GetInterfaces() Where t.Name.Equals(interfacePortType.Name)).FirstOrDefault()
-                If returnType IsNot Nothing Then
+                Dim portInterface = (From t In classType.GetInterfaces() Where t.Name.Equals(interfacePortType.Name)).FirstOrDefault()
+                If portInterface IsNot Nothing Then
                     Return classType
                 End If
             Next
@@ -70,10 +70,10 @@ Public Class WsdlParser
         For Each exportedType As Type In exportedTypes
             ' Attributes are matched by full type name, and the contract by ConfigurationName.
             ' Returns Nothing when no exported type matches.
-            Dim attributes = (From a In exportedType.GetCustomAttributes(True) Where a.GetType().FullName = "System.ServiceModel.ServiceContractAttribute" Select a).FirstOrDefault()
+            Dim attribute = (From a In exportedType.GetCustomAttributes(True) Where a.GetType().FullName = "System.ServiceModel.ServiceContractAttribute" Select a).FirstOrDefault()
 
-            If attributes IsNot Nothing Then
-                Dim contractAttribute = CType(attributes, ServiceContractAttribute)
+            If attribute IsNot Nothing Then
+                Dim contractAttribute = CType(attribute, ServiceContractAttribute)
 
                 If contractAttribute.ConfigurationName = serviceContractName Then
                     Return exportedType
