@@ -7,11 +7,11 @@ Imports Galtarix.TAPCommon.TAPLib
 Imports System.IO
 Imports System.Reflection
 
+''' <summary>
+''' Exports one document per ReleaseDoc call through the web-service connector, converting each
+''' value by its configured data type.
+''' </summary>
 Partial Public Class Release
-    ''' <summary>
-    ''' Exports one document per ReleaseDoc call through the web-service connector, converting each
-    ''' value by its configured data type.
-    ''' </summary>
     Private _releaseData As IReleaseDataNet
     Private Shared _licClientConnection As ILicClientConnection
     Private _connector As IConnector
